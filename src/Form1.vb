@@ -39,9 +39,9 @@ Public Class Form1
             End Try
             MyPath = Environ("temp") & "\" & GetRandomString(7, CharsToLogin0) & ".zip"
             If BETA_DOWNLOAD Then
-                download.DownloadFileAsync(New Uri("https://updates.example/downloads/beta" & GetRandomString(3, CharsToLogin0)), MyPath)
+                download.DownloadFileAsync(New Uri(My.Settings.UpdateServer & "/downloads/beta" & GetRandomString(3, CharsToLogin0)), MyPath)
             Else
-                download.DownloadFileAsync(New Uri("https://updates.example/downloads/stable" & GetRandomString(3, CharsToLogin0)), MyPath)
+                download.DownloadFileAsync(New Uri(My.Settings.UpdateServer & "/downloads/stable" & GetRandomString(3, CharsToLogin0)), MyPath)
             End If
             UPD_CAP.Text = strings(1)
             Button1.Enabled = False
@@ -203,7 +203,7 @@ Public Class Form1
             D_STATE = 0
             MyPath = Environ("temp") & "\" & GetRandomString(7, CharsToLogin0) & ".txt"
             If Not BETA_DOWNLOAD Then
-                download.DownloadFileAsync(New Uri("https://updates.example/files/ver.upd"), MyPath)
+                download.DownloadFileAsync(New Uri(My.Settings.UpdateServer & "/files/ver.upd"), MyPath)
                 Panel2.Enabled = True
                 Button1.Enabled = True
             Else
