@@ -1,5 +1,5 @@
 ' The tests run in the order of their names: a version check that fails leaves Form1's file 1 open in this
-' process (under Mono the failed download leaves an empty file), so the start test comes before those.
+' process (under Mono the failed download leaves an empty file), so the served version is checked first.
 Public Class ByName
     Implements Xunit.Sdk.ITestCaseOrderer
     Public Function OrderTestCases(Of T As Abstractions.ITestCase)(ByVal Cases As IEnumerable(Of T)) As IEnumerable(Of T) Implements Xunit.Sdk.ITestCaseOrderer.OrderTestCases
@@ -74,30 +74,27 @@ Public Class UpdateTests
         End Using
     End Sub
 
+    ' Shows Form1 against the served Dir until its version check has ended (NET START runs then); returns the caption.
+    Private Shared Function VersionCheck(ByVal Dir As String) As String
+        Dim Server As Process = Serve(Dir)
+        Using Form As New Form1
+            Form.Show()
+            WaitFor(Function() IO.File.Exists(Dir & "NET.log"))
+            Server.Kill()
+            Assert.True(Form.Button1.Enabled)
+            Return Form.UPD_CAP.Text
+        End Using
+    End Function
+
     <Fact> Public Sub Start_shows_the_served_version()
         Dim Dir As String = NewDir()
         IO.Directory.CreateDirectory(Dir & "files")
         IO.File.WriteAllText(Dir & "files/ver.upd", "2.1.0.5,15.12.2026")
-        Dim Server As Process = Serve(Dir)
-        Using Form As New Form1
-            Form.Show()
-            WaitFor(Function() IO.File.Exists(Dir & "NET.log"))
-            Server.Kill()
-            Assert.Equal("Версия на сервере: 2.1.0.5", Form.UPD_CAP.Text)
-            Assert.True(Form.Button1.Enabled)
-        End Using
+        Assert.Equal("Версия на сервере: 2.1.0.5", VersionCheck(Dir))
     End Sub
 
-    <Fact> Public Sub Without_ver_upd_no_version_is_shown_and_the_button_stays_enabled()
-        Dim Dir As String = NewDir()
-        Dim Server As Process = Serve(Dir)
-        Using Form As New Form1
-            Form.Show()
-            WaitFor(Function() IO.File.Exists(Dir & "NET.log"))
-            Server.Kill()
-            Assert.Equal("Версия на сервере: ", Form.UPD_CAP.Text)
-            Assert.True(Form.Button1.Enabled)
-        End Using
+    <Fact> Public Sub Start_without_ver_upd_shows_no_version()
+        Assert.Equal("Версия на сервере: ", VersionCheck(NewDir()))
     End Sub
 
     <Fact> Public Sub Update_with_backup_unchecked_installs_without_a_backup()
