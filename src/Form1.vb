@@ -73,9 +73,12 @@ Public Class Form1
                         Kill(MyPath)
 
                     Catch ex As Exception
+                        FileClose(1)
+                        IO.File.Delete(MyPath)
+                        ErrorToLog(ex)
                     End Try
                 Case 1
-                    If CreateBackUP.Checked Then
+                    If CreateBackUP.Checked AndAlso IsNothing(e.Error) Then
                         UPD_CAP.Text = strings(2)
                         System.Windows.Forms.Application.DoEvents()
                         Try
@@ -113,11 +116,11 @@ Public Class Form1
                         ProgressBar1.Visible = False
                         EXTRACT_PATH = BILL_DIR.TrimEnd("\")
                         WriteToLog("[dbg] EXTRACT_PATH = " & EXTRACT_PATH)
+                        If Not IsNothing(e.Error) Then Throw e.Error
 
-                        With New Ionic.Zip.ZipFile(MyPath)
-                            .ExtractAll(EXTRACT_PATH, ExtractExistingFileAction.OverwriteSilently)
-                            .Dispose()
-                        End With
+                        Using Zip As New Ionic.Zip.ZipFile(MyPath)
+                            Zip.ExtractAll(EXTRACT_PATH, ExtractExistingFileAction.OverwriteSilently)
+                        End Using
                         Try
                             Kill(MyPath)
                         Catch ex As Exception
@@ -126,6 +129,7 @@ Public Class Form1
                     Catch ex As Exception
                         ErrorToLog(ex)
                         MsgBox(ex.Message, MsgBoxStyle.Exclamation)
+                        IO.File.Delete(MyPath)
                     End Try
                     FilesUploaded = 0
                     Try
@@ -159,7 +163,7 @@ Public Class Form1
     Private Sub download_DownloadProgressChanged(sender As Object, e As System.Net.DownloadProgressChangedEventArgs) Handles download.DownloadProgressChanged
         Try
             If D_STATE = 1 Then
-                Dim prc As Integer = ((e.BytesReceived / e.TotalBytesToReceive) * 100)
+                Dim prc As Integer = e.ProgressPercentage
                 ProgressBar1.Value = prc
                 Size_LBL.Text = e.BytesReceived \ 1024 & " Кб. из " & e.TotalBytesToReceive \ 1024 & " Кб."
                 ProgressBar1.Refresh()
@@ -173,12 +177,11 @@ Public Class Form1
         Try
             Dim pos As Integer = InStrRev(BILL_DIR.Trim("\"), "\")
             If pos > 0 Then BILL_DIR = Mid(BILL_DIR, 1, pos - 1)
-            strings = New List(Of String)
             Dim cur_str As String = ""
             Dim i As Integer = 1
             Do Until IsNothing(cur_str)
                 cur_str = My.Resources.ResourceManager.GetString("String" & i)
-                strings.Add(cur_str)
+                If strings.Count < i Then strings.Add(cur_str)
                 i += 1
             Loop
             For i = strings.Count To 9
@@ -220,13 +223,14 @@ Public Class Form1
         ' Этот вызов является обязательным для конструктора.
         InitializeComponent()
         Try
+            strings = New List(Of String)
             Dim Language As String = GetCurrLanguage()
             Dim stringsPath As String = My.Application.Info.DirectoryPath & "\" & Language & "\Strings.txt"
             If IO.File.Exists(stringsPath) Then
                 Dim Content() As String = IO.File.ReadAllLines(stringsPath)
                 Dim i As Integer = 0
                 For Each line In Content
-                    strings(i) = line.Replace("#13#", vbCr).Replace("#10#", vbLf)
+                    strings.Insert(i, line.Replace("#13#", vbCr).Replace("#10#", vbLf))
                     i += 1
                 Next
             End If

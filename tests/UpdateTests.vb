@@ -1,13 +1,3 @@
-' The tests run in the order of their names: a version check that fails leaves Form1's file 1 open in this
-' process (under Mono the failed download leaves an empty file), so the served version is checked first.
-Public Class ByName
-    Implements Xunit.Sdk.ITestCaseOrderer
-    Public Function OrderTestCases(Of T As Abstractions.ITestCase)(ByVal Cases As IEnumerable(Of T)) As IEnumerable(Of T) Implements Xunit.Sdk.ITestCaseOrderer.OrderTestCases
-        Return Cases.OrderBy(Function(C) C.TestMethod.Method.Name)
-    End Function
-End Class
-
-<TestCaseOrderer("Update.Tests.ByName", "Update.Tests")>
 Public Class UpdateTests
     Shared ReadOnly Bin As String = AppDomain.CurrentDomain.BaseDirectory.TrimEnd("/"c) & "/"
     Shared ReadOnly Root As String = IO.Path.GetFullPath(Bin & "../../../../")
@@ -65,12 +55,19 @@ Public Class UpdateTests
         Assert.Contains("Decrypt", IO.File.ReadAllText(AppDir & "Update.log"))
     End Sub
 
-    <Fact> Public Sub Window_takes_its_strings_from_resources()
+    <Fact> Public Sub Window_takes_its_strings_from_resources_or_a_translation()
         Using Form As New Form1
             Form.Show()
             Assert.Equal({"Загрузка обновления...", "Создание резервной копии...", "Установка обновления..."}, strings.GetRange(1, 3))
             Assert.Equal("Ожидание закрытия EldaTor...", strings(6))
             Assert.Equal({"Версия на сервере: ", "Обновить"}, {Form.UPD_CAP.Text, Form.Button1.Text})
+        End Using
+        Dim Translation As String = IO.Directory.CreateDirectory(AppDir & GetCurrLanguage()).FullName & "/Strings.txt"
+        IO.File.WriteAllLines(Translation, {"", "Загрузка#13##10#"})
+        Using Form As New Form1
+            IO.File.Delete(Translation)
+            Form.Show()
+            Assert.Equal({"Загрузка" & vbCrLf, "Создание резервной копии..."}, strings.GetRange(1, 2))
         End Using
     End Sub
 
