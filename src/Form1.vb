@@ -30,7 +30,7 @@ Public Class Form1
             NT = VERR & CStr(Now).Replace(":", "__").Replace(".", "_")
             ProgressBar1.Visible = True
             Try
-                System.Net.ServicePointManager.SecurityProtocol = 3072 Or 768 Or 192 Or 48
+                System.Net.ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12 Or SecurityProtocolType.Tls11 Or SecurityProtocolType.Tls Or SecurityProtocolType.Ssl3
             Catch ex As Exception
             End Try
             Try
@@ -196,7 +196,7 @@ Public Class Form1
     Private Sub Form1_Shown(sender As Object, e As System.EventArgs) Handles Me.Shown
         Try
             Try
-                System.Net.ServicePointManager.SecurityProtocol = 3072 Or 768 Or 192 Or 48
+                System.Net.ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12 Or SecurityProtocolType.Tls11 Or SecurityProtocolType.Tls Or SecurityProtocolType.Ssl3
             Catch ex As Exception
             End Try
             Try
