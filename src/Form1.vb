@@ -163,8 +163,7 @@ Public Class Form1
     Private Sub download_DownloadProgressChanged(sender As Object, e As System.Net.DownloadProgressChangedEventArgs) Handles download.DownloadProgressChanged
         Try
             If D_STATE = 1 Then
-                Dim prc As Integer = e.ProgressPercentage
-                ProgressBar1.Value = prc
+                ProgressBar1.Value = e.ProgressPercentage
                 Size_LBL.Text = e.BytesReceived \ 1024 & " Кб. из " & e.TotalBytesToReceive \ 1024 & " Кб."
                 ProgressBar1.Refresh()
             End If
@@ -271,14 +270,12 @@ Public Class Form1
         End Try
 
     End Sub
-    <STAThread()>
     Friend Function BASE64ToString(ByVal SourceText As String) As String
         On Error Resume Next
         Dim Buff() As Byte = Convert.FromBase64String(SourceText)
         BASE64ToString = GetStringFromByteArray(Buff)
     End Function
 
-    <STAThread()>
     Friend Function GetStringFromByteArray(buf() As Byte) As String
         On Error Resume Next
         Dim sb As New System.Text.StringBuilder(buf.Length)
