@@ -4,7 +4,7 @@ Imports System.Net
 Public Class Form1
     Public WithEvents download As WebClient
     Dim D_STATE As Integer = -1
-    Dim MyPath As String = ""
+    Dim DownloadPath As String = ""
     Friend BILL_DIR As String = My.Application.Info.DirectoryPath
     Friend FORCED As Boolean = False
     Friend NO_TERMINATE As Boolean = False
@@ -12,7 +12,7 @@ Public Class Form1
     Dim Ver As String = ""
     Dim WEB_PATH As String = ""
     Dim VerReaded As Boolean = False
-    Dim NT As String = ""
+    Dim BackupName As String = ""
     Dim BETA_DOWNLOAD As Boolean = False
     Dim Update_WEB As Boolean = True
     Dim FTP_Login As String = ""
@@ -23,11 +23,11 @@ Public Class Form1
                 System.Threading.Thread.Sleep(11)
                 System.Windows.Forms.Application.DoEvents()
             Loop
-            Dim VERR As String = ""
+            Dim InstalledVersion As String = ""
             If IO.File.Exists(BILL_DIR & "\EldaTor.exe") Then
-                VERR = FileVersionInfo.GetVersionInfo(BILL_DIR & "\EldaTor.exe").FileVersion.ToString & " "
+                InstalledVersion = FileVersionInfo.GetVersionInfo(BILL_DIR & "\EldaTor.exe").FileVersion.ToString & " "
             End If
-            NT = VERR & CStr(Now).Replace(":", "__").Replace(".", "_")
+            BackupName = InstalledVersion & CStr(Now).Replace(":", "__").Replace(".", "_")
             ProgressBar1.Visible = True
             Try
                 System.Net.ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12 Or SecurityProtocolType.Tls11 Or SecurityProtocolType.Tls Or SecurityProtocolType.Ssl3
@@ -37,11 +37,11 @@ Public Class Form1
                 System.Net.ServicePointManager.ServerCertificateValidationCallback = AddressOf ValidateServerCertificate
             Catch ex As Exception
             End Try
-            MyPath = Environ("temp") & "\" & GetRandomString(7, CharsToLogin0) & ".zip"
+            DownloadPath = Environ("temp") & "\" & GetRandomString(7, CharsToLogin0) & ".zip"
             If BETA_DOWNLOAD Then
-                download.DownloadFileAsync(New Uri(My.Settings.UpdateServer & "/downloads/beta" & GetRandomString(3, CharsToLogin0)), MyPath)
+                download.DownloadFileAsync(New Uri(My.Settings.UpdateServer & "/downloads/beta" & GetRandomString(3, CharsToLogin0)), DownloadPath)
             Else
-                download.DownloadFileAsync(New Uri(My.Settings.UpdateServer & "/downloads/stable" & GetRandomString(3, CharsToLogin0)), MyPath)
+                download.DownloadFileAsync(New Uri(My.Settings.UpdateServer & "/downloads/stable" & GetRandomString(3, CharsToLogin0)), DownloadPath)
             End If
             UPD_CAP.Text = strings(1)
             Button1.Enabled = False
@@ -66,15 +66,15 @@ Public Class Form1
                         VerReaded = True
                         If BETA_DOWNLOAD Then Exit Try
                         Button1.Enabled = True
-                        FileOpen(1, MyPath, OpenMode.Input, OpenAccess.Default, OpenShare.Shared)
+                        FileOpen(1, DownloadPath, OpenMode.Input, OpenAccess.Default, OpenShare.Shared)
                         Ver = LineInput(1)
                         UPD_CAP.Text += Split(Ver, ",")(0)
                         FileClose(1)
-                        Kill(MyPath)
+                        Kill(DownloadPath)
 
                     Catch ex As Exception
                         FileClose(1)
-                        IO.File.Delete(MyPath)
+                        IO.File.Delete(DownloadPath)
                         ErrorToLog(ex)
                     End Try
                 Case 1
@@ -82,7 +82,7 @@ Public Class Form1
                         UPD_CAP.Text = strings(2)
                         System.Windows.Forms.Application.DoEvents()
                         Try
-                            Dim BackPath As String = Environ("allusersprofile") & "\EldaTor\ProgramBackUP\" & NT
+                            Dim BackPath As String = Environ("allusersprofile") & "\EldaTor\ProgramBackUP\" & BackupName
                             If Not IO.Directory.Exists(BackPath) Then MkDir(BackPath)
                             My.Computer.FileSystem.CopyDirectory(BILL_DIR & "\", BackPath, True)
                             Try
@@ -118,18 +118,18 @@ Public Class Form1
                         WriteToLog("[dbg] EXTRACT_PATH = " & EXTRACT_PATH)
                         If Not IsNothing(e.Error) Then Throw e.Error
 
-                        Using Zip As New Ionic.Zip.ZipFile(MyPath)
+                        Using Zip As New Ionic.Zip.ZipFile(DownloadPath)
                             Zip.ExtractAll(EXTRACT_PATH, ExtractExistingFileAction.OverwriteSilently)
                         End Using
                         Try
-                            Kill(MyPath)
+                            Kill(DownloadPath)
                         Catch ex As Exception
                         End Try
 
                     Catch ex As Exception
                         ErrorToLog(ex)
                         MsgBox(ex.Message, MsgBoxStyle.Exclamation)
-                        IO.File.Delete(MyPath)
+                        IO.File.Delete(DownloadPath)
                     End Try
                     FilesUploaded = 0
                     Try
@@ -203,9 +203,9 @@ Public Class Form1
             Catch ex As Exception
             End Try
             D_STATE = 0
-            MyPath = Environ("temp") & "\" & GetRandomString(7, CharsToLogin0) & ".txt"
+            DownloadPath = Environ("temp") & "\" & GetRandomString(7, CharsToLogin0) & ".txt"
             If Not BETA_DOWNLOAD Then
-                download.DownloadFileAsync(New Uri(My.Settings.UpdateServer & "/files/ver.upd"), MyPath)
+                download.DownloadFileAsync(New Uri(My.Settings.UpdateServer & "/files/ver.upd"), DownloadPath)
                 Panel2.Enabled = True
                 Button1.Enabled = True
             Else
